@@ -127,7 +127,7 @@ Partial Public Class MainCharSwitchGTAVStyle
                         ' Counts 20 per drawn frame, not real time, so the 3000 default lasts 150
                         ' frames.
                         timeCount += 20.0
-                        MainCharSwitchGTAVStyle.drawTextWithEffect(e, sMsg, x * height_Coef, 950.0)
+                        MainCharSwitchGTAVStyle.drawTextWithEffect(e, sMsg, x, 950.0)
                     End If
                 End If
             End If
@@ -719,7 +719,7 @@ Partial Public Class MainCharSwitchGTAVStyle
     End Sub
 
     Public Shared Sub drawTextWithEffect(e As GraphicsEventArgs, text As String, x As Double, y As Double)
-        e.Graphics.DrawRectangle(840.0 * height_Coef, (y + 11.0) * height_Coef, 1680.0 * width_Coef, 29.0 * height_Coef, Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840.0 * width_Coef, (y + 11.0) * height_Coef, 1680.0 * width_Coef, 29.0 * height_Coef, Color.FromArgb(100, 0, 0, 0))
         ' A green copy offset 2 units down and right shadows the light green text.
         e.Graphics.DrawText(text, (x + 2.0) * width_Coef, (y + 2.0) * height_Coef, Color.Green)
         e.Graphics.DrawText(text, x * width_Coef, y * height_Coef, Color.LightGreen)
