@@ -472,7 +472,6 @@ Partial Public Class MainCharSwitchGTAVStyle
         ' Type 1 ends with game time frozen, bScreenFill set and customCam still active; only the
         ' other type restores all three, so the two calls must come in pairs.
         Game.TimeScale = 0.0
-        Dim anglesTotal As Double = Player.Character.Position.DistanceTo(finalPos)
         Dim intStep As Double = 0.0
         Dim tmpPos As Vector3
         Dim angle As Double
