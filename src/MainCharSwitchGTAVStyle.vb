@@ -466,18 +466,18 @@ Partial Public Class MainCharSwitchGTAVStyle
     End Sub
 
     'Typo 1 = fazer "fade" ao core de cima, typo 2 = faze "fade" ao core de baixo até ao target.
-    Private Sub camEffect(ByVal s As Short, ByVal finalPos As Vector3)
+    Private Sub camEffect(ByVal effectType As Short, ByVal finalPos As Vector3)
 
-        Const CAM_EFFECT_FADE_DOWN = 1
+        Const CAM_EFFECT_UP = 1
         ' Type 1 ends with game time frozen, bScreenFill set and customCam still active; only the
         ' other type restores all three, so the two calls must come in pairs.
         Game.TimeScale = 0.0
         Dim intStep As Double = 0.0
         Dim tmpPos As Vector3
-        Dim angle As Double
+        Dim speed As Double
 
-        If s = CAM_EFFECT_FADE_DOWN Then
-            angle = 0.5
+        If effectType = CAM_EFFECT_UP Then
+            speed = 0.5
             Player.Character.Task.ClearAll()
             ' Reading the default camera can throw; the custom camera then starts from its
             ' previous position and direction.
@@ -526,20 +526,20 @@ Partial Public Class MainCharSwitchGTAVStyle
 
             ' Starts far above any real distance so the first check passes; the loop stops once
             ' the 2D distance to the player stops shrinking or falls to 5 units.
-            Dim intStep2 = 500000.0
+            Dim lastDistance = 500000.0
             Dim directToTarget As Vector3 = Vector3.Normalize(finalPos - customCam.Position)
             ' Flight is horizontal only; height moves one unit per step, and only while the camera
             ' is more than 120 units above or below finalPos.
             directToTarget.Z = 0.0
-            angle = 5.0
+            speed = 5.0
             Dim playerPos As Vector3 = Player.Character.Position
 
             Game.TimeScale = 1.0
 
 
-            While customCam.Position.DistanceTo2D(playerPos) > 5.0F AndAlso intStep2 > customCam.Position.DistanceTo2D(playerPos)
-                intStep2 = customCam.Position.DistanceTo2D(playerPos)
-                customCam.Position += directToTarget * angle
+            While customCam.Position.DistanceTo2D(playerPos) > 5.0F AndAlso lastDistance > customCam.Position.DistanceTo2D(playerPos)
+                lastDistance = customCam.Position.DistanceTo2D(playerPos)
+                customCam.Position += directToTarget * speed
 
                 Wait(10)
                 If customCam.Position.Z + 120.0F < finalPos.Z Then
@@ -548,7 +548,7 @@ Partial Public Class MainCharSwitchGTAVStyle
                     customCam.Position += Vector3.WorldDown
                 End If
                 ' Speed starts at 5 units per step and grows by 0.8 each step.
-                angle += 0.8
+                speed += 0.8
                 Native.Function.Call("SET_TIMECYCLE_MODIFIER", "cabaret")
             End While
 
