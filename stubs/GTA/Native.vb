@@ -37,10 +37,8 @@ Namespace GTA.Native
                     Return DirectCast(args(0), Player).WantedLevel > args(1)
                 Case "DRAW_RECT"
                     Game.Draw("rect at {0} {1} size {2} {3} color {4} {5} {6} alpha {7}", args)
-                Case "PLAY_SOUND_FROM_POSITION"
-                    Game.LastSound = args(1)
-                Case "SET_TIMECYCLE_MODIFIER"
-                    Game.TimeCycleModifier = args(0)
+                Case "PLAY_SOUND_FROM_POSITION", "SET_TIMECYCLE_MODIFIER"
+                    ' The stand-in plays no sound and has no picture to tint.
                 Case Else
                     Throw New ArgumentException("unknown native " & name)
             End Select

@@ -115,7 +115,7 @@ Namespace GTA
         Public ReadOnly Graphics As New Graphics
     End Class
 
-    ''' <summary>Each call is written into the frame's draw list, in layout units, as text.</summary>
+    ''' <summary>Each call is written into the frame's draw list, in screen units, as text.</summary>
     Public Class Graphics
         Public Sub DrawSprite(texture As Texture, x As Single, y As Single, width As Single, height As Single, rotation As Single, color As Color)
             Game.Draw("sprite {0} at {1} {2} size {3} {4} rotation {5} {6}", texture.Name, x, y, width, height, rotation, color.Name)

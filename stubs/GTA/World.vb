@@ -14,8 +14,6 @@ Namespace GTA
         Public Shared Property RadioStation As RadioStation
         Public Shared LocalPlayer As Player
         Public Shared ActiveCamera As Camera
-        ''' <summary>The last sound and time-cycle modifier that a native asked for.</summary>
-        Public Shared LastSound, TimeCycleModifier As String
         Public Shared ReadOnly HeldKeys As New HashSet(Of Keys)
         ''' <summary>Game keys pressed during the next tick; the host clears them after it.</summary>
         Public Shared ReadOnly PressedGameKeys As New HashSet(Of GameKey)
@@ -123,7 +121,6 @@ Namespace GTA
         ''' <summary>Drawable and texture variation of components 0 to 9, prop index of slots 0 to 8.</summary>
         Public ReadOnly Drawables(9), Textures(9), Props(8) As Integer
         Public Property IsMissionCharacter As Boolean
-        Public ReadOnly Relationships As New Dictionary(Of RelationshipGroup, Relationship)
         Private seatedIn As Vehicle
         Private seat As VehicleSeat
 
@@ -166,7 +163,7 @@ Namespace GTA
         End Sub
 
         Public Sub ChangeRelationship(group As RelationshipGroup, relationship As Relationship)
-            Relationships(group) = relationship
+            ' The stand-in's peds do not act on one another.
         End Sub
 
         Public Sub Delete()
